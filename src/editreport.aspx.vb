@@ -42,11 +42,11 @@ Public Class editreport
 
 
             Dim tadvc As Data.DataSet = New DataSet
-            tadvc.ReadXml(relatve_folder & Convert.ToString("gaga.xml"))
+            tadvc.ReadXml(Server.MapPath(relatve_folder & Convert.ToString("gaga.xml")))
 
             'Set the next line to read in the data that correspond to the report
             newReport.Report.RegisterData(tadvc, "Daten")
-            newReport.Report.Load(relatve_folder & Convert.ToString(Reportfile))
+            newReport.Report.Load(Server.MapPath(relatve_folder & Convert.ToString(Reportfile)))
             newReport.DesignReport = True
             newReport.DesignScriptCode = False
             newReport.Debug = True
@@ -56,6 +56,7 @@ Public Class editreport
             ' Reports saved in the designer are posted to this route.
             newReport.DesignerSaveCallBack = "~/Home/SaveDesignedReport"
             newReport.ID = "DesignReport"
+            form1.Controls.Add(newReport)
         Catch ex As Exception
         End Try
 
