@@ -4,8 +4,8 @@
 # what it started. SOLVIREX_DB names the stand-in's database file (a new file gets schema.sql).
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
-dotnet build -nologo -v q -clp:NoSummary "$root/src/SolviRex.vbproj"
-dotnet build -nologo -v q -clp:NoSummary "$root/stubs/SqlServer/SqlServer.vbproj"
+dotnet build -nologo -v q "$root/src/SolviRex.vbproj"
+dotnet build -nologo -v q "$root/stubs/SqlServer/SqlServer.vbproj"
 run=$(mktemp -d)
 pids=()
 trap 'kill "${pids[@]}" 2>/dev/null; wait; rm -rf "$run"' EXIT

@@ -149,4 +149,74 @@ Public Class DataTests
         Assert.Equal("reports\Klassenliste.frx", Db.Get_RptDatei("5", "reports"))
         Assert.Equal({"", "", ""}, {Db.Get_SQL_Statement(6), Db.Get_SQLAbfrage_Statement(6), Db.Get_RptDatei("6", "reports")})
     End Sub
+
+    <Fact>
+    Sub J14_AllocationFillsFreePlacesOnce()
+        Db.Delete_Firmen()
+        Db.Delete_Schueler()
+        Db.Delete_Zuteilung()
+        Db.Exec_Query("truncate table Zeiten")
+        Db.Exec_Query("insert into Zeiten (ZeitNr, Bezeichnung) values (1, 'Vormittag')")
+        Db.Exec_Query("delete from Beruf where BerufNr = 3")
+        Db.Exec_Query("insert into Beruf (BerufNr, Bezeichnung) values (3, 'Schreiner')")
+        Dim partner = AddFirma(1, "Holz AG")
+        Db.Insert_FirmaBeruf(1, 3, partner, 1, 2, 7, 1)
+        Db.Insert_FirmaBeruf(1, 3, partner, 1, 1, 7, 1)
+        Dim offers = Db.Get_Tabledata("select FirmaBerufNr from FirmaBeruf order by FirmaBerufNr", , True).Tables(0).Rows
+        Dim wishes As New List(Of Integer)
+        For i = 1 To 3
+            Dim pupil = Db.Insert_Schueler(7, 1)
+            Db.UpdateTable("Schueler", "Name", "Kind" & i, True, "SchuelerNr", pupil)
+            Db.Exec_Query("insert into SchuelerBeruf (SchuelerNr, BerufNr, Prioritaet, Aktiv) values (" & pupil & ", 3, 1, 1)")
+            wishes.Add(CInt(Scalar("select max(SchuelerBerufNr) from SchuelerBeruf")))
+        Next
+        Assert.Equal({"2", "1"}, Column(Db.Get_Freie_Plätze(3), "Anzahl"))
+
+        Assert.True(Db.Insert_Zuteilung(wishes(0), CInt(offers(1)(0)), 1))
+        Dim free = Db.Get_Freie_Plätze(3)
+        Assert.Equal({"2"}, Column(free, "Anzahl"))
+        Assert.Equal({"Holz AG Vormittag Meier Eva"}, free.Rows.Cast(Of DataRow)().Select(Function(r) r("NameZ1") & " " & r("Bezeichnung") & " " & r("Ansprechpartner")))
+        Assert.Equal({"Kind1 Vormittag"}, Db.Get_Reservierte_Plaetze(3).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Schueler_Name")).Trim() & " " & r("Zeit")))
+
+        ' The pupil who has a place keeps that one; the other two fill the offer with two places.
+        Db.Zuteilen(1)
+        Assert.Empty(Db.Get_Freie_Plätze(3).Rows)
+        Assert.Equal({"Kind1", "Kind2", "Kind3"}, Column(Db.Get_Reservierte_Plaetze(3), "Schueler_Name").Select(Function(n) n.Trim()).OrderBy(Function(n) n))
+        Db.Zuteilen(1)
+        Assert.Equal(3, Scalar("select count(*) from Zuteilung"))
+
+        Db.Delete_Zuteilung()
+        Assert.Empty(Db.Get_Reservierte_Plaetze(3).Rows)
+    End Sub
+
+    <Fact>
+    Sub J16_DocumentsStoreFilesAndGiveThemBack()
+        Dim nr = Db.Insert_Dokument("Elternbrief")
+        Assert.Equal(Db.Get_Last_Dokument(), nr)
+        Dim source = Path.GetTempFileName()
+        File.WriteAllText(source, "{\rtf1 Liebe Eltern}")
+        Assert.Equal("{\rtf1 Liebe Eltern}", Db.GetFileContents(source))
+        Assert.Equal("", Db.Save_rtf(nr, source, ""))
+        Assert.Equal("{\rtf1 Liebe Eltern}", Db.Get_rtf(nr, source))
+
+        Dim richtext = Db.Insert_new_record("Richtext", "EintragNr")
+        Assert.Equal("", Db.Save_Richtext(richtext, source, ""))
+        Dim copy = source & ".copy"
+        Assert.Equal(copy, Db.Get_Richtext(richtext, copy))
+        Assert.Equal("{\rtf1 Liebe Eltern}", File.ReadAllText(copy))
+        File.Delete(source)
+        File.Delete(copy)
+    End Sub
+
+    <Fact>
+    Sub J18_StatisticsNewestFirstUntilDeleted()
+        Db.Statistikdaten_Speichern("2025", "Herbst", 1)
+        Threading.Thread.Sleep(20)
+        Db.Statistikdaten_Speichern("2026", "Winter", 1)
+        Dim rows = Db.Get_Webstatistik_Data().Rows
+        Assert.Equal("Winter", rows(0)("beschreibung"))
+        Assert.Equal(2026, Scalar("select Jahr from webstatistik where Webstatistiknr = " & rows(0)("Webstatistiknr")))
+        Db.Delete_Webstatistik(CInt(rows(0)("Webstatistiknr")))
+        Assert.Equal("Herbst", Db.Get_Webstatistik_Data().Rows(0)("beschreibung"))
+    End Sub
 End Class

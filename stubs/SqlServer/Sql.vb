@@ -1,6 +1,5 @@
 ' Part of the SQL Server stand-in: translates T-SQL to SQLite, runs it, and writes the results as
 ' TDS tokens (column metadata, rows, DONE, ERROR).
-Imports System.Data
 Imports System.Globalization
 Imports System.IO
 Imports System.Text
