@@ -2,7 +2,6 @@
 ' no report engine and no designer. Report.Load reads the report file and Report.RegisterData
 ' keeps the data; WebReport shows one plain block naming the loaded file, the registered data
 ' and, in design mode, the designer settings.
-Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 

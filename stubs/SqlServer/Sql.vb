@@ -57,7 +57,7 @@ Module Sql
             Dim proc = Regex.Match(batch, "^\s*CREATE\s+PROC(?:EDURE)?\s+(?:dbo\.)?(\w+)(.*?)\bAS\b(.*)$", RegexOptions.Singleline Or Ignore)
             Dim trigger = Regex.Match(batch, "^\s*CREATE\s+TRIGGER\s+(\w+)\s+ON\s+(?:dbo\.)?(\w+)\s+(?:AFTER|FOR)\s+(\w+)\s+AS\b(.*)$", RegexOptions.Singleline Or Ignore)
             If proc.Success Then
-                Exec("INSERT INTO sqlserver_procedures VALUES (@name, @body)", proc.Groups(1).Value, proc.Groups(3).Value)
+                Exec("INSERT INTO sqlserver_procedures VALUES (@p0, @p1)", proc.Groups(1).Value, proc.Groups(3).Value)
             ElseIf trigger.Success Then
                 Exec(String.Format("CREATE TRIGGER {0} AFTER {2} ON {1} FOR EACH ROW BEGIN {3}; END", trigger.Groups(1).Value,
                                    trigger.Groups(2).Value, trigger.Groups(3).Value, String.Join("; ", Statements(trigger.Groups(4).Value).Select(AddressOf Translate))))
@@ -67,7 +67,7 @@ Module Sql
         Next
         ' SQL Server turns text written to a datetime column into a date: keep such columns in one form.
         For Each table In Query("SELECT name FROM sqlite_master WHERE type = 'table'")
-            Dim columns = Query("SELECT name FROM pragma_table_info('" & table & "') WHERE type LIKE '%date%'")
+            Dim columns = Query("SELECT name FROM pragma_table_info(@p0) WHERE type LIKE '%date%'", table)
             If columns.Count = 0 Then Continue For
             Dim assignments = String.Join(", ", columns.Select(Function(c) String.Format("[{0}] = sqldatum([{0}])", c)))
             For Each action In {"INSERT", "UPDATE"}
@@ -76,26 +76,27 @@ Module Sql
         Next
     End Sub
 
+    Private Function Command(ByVal statement As String, ByVal values As Object()) As SqliteCommand
+        Dim cmd = Program.Db.CreateCommand()
+        cmd.CommandText = statement
+        For i = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
+    End Function
+
     Private Sub Exec(ByVal statement As String, ParamArray values As Object())
-        Using cmd = Program.Db.CreateCommand()
-            cmd.CommandText = statement
-            If values.Length = 2 Then
-                cmd.Parameters.AddWithValue("@name", values(0))
-                cmd.Parameters.AddWithValue("@body", values(1))
-            End If
+        Using cmd = Command(statement, values)
             cmd.ExecuteNonQuery()
         End Using
     End Sub
 
-    Private Function Query(ByVal statement As String) As List(Of String)
+    Private Function Query(ByVal statement As String, ParamArray values As Object()) As List(Of String)
         Dim result As New List(Of String)
-        Using cmd = Program.Db.CreateCommand()
-            cmd.CommandText = statement
-            Using r = cmd.ExecuteReader()
-                Do While r.Read()
-                    result.Add(If(r.IsDBNull(0), Nothing, r.GetString(0)))
-                Loop
-            End Using
+        Using cmd = Command(statement, values), r = cmd.ExecuteReader()
+            Do While r.Read()
+                result.Add(r.GetString(0))
+            Loop
         End Using
         Return result
     End Function
@@ -126,7 +127,7 @@ Module Sql
             Try
                 If batch Is Nothing Then
                     Dim name = Regex.Replace(procedure, "^\[?dbo\]?\.|[\[\]]", "", Ignore)
-                    Dim found = Query("SELECT body FROM sqlserver_procedures WHERE name = '" & name.Replace("'", "''") & "'")
+                    Dim found = Query("SELECT body FROM sqlserver_procedures WHERE name = @p0", name)
                     If found.Count = 0 Then Throw New ArgumentException("Could not find stored procedure '" & name & "'.")
                     batch = found(0)
                 End If
@@ -138,7 +139,7 @@ Module Sql
                     mark = w.BaseStream.Position
                     Execute(w, Translate(statement), params, fmtOnly, browse, CByte(If(procedure Is Nothing, &HFD, &HFF)))
                 Next
-            Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is FormatException
+            Catch ex As Exception
                 Console.Error.WriteLine(ex.Message & " -- " & batch)
                 w.BaseStream.SetLength(mark)
                 Dim body As New MemoryStream
