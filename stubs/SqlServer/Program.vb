@@ -54,10 +54,10 @@ Class Session
                         W.Write(New Byte() {0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 1, &HFF,
                                             11, 0, 0, 0, 0, 0, 2, 0, 0})
                     Case &H10 ' LOGIN7: every login is accepted
-                        Token(&HE3, {1}, BVarChar("SolviRex"), BVarChar("master"))
-                        Token(&HE3, {7, 5, 9, 4, &HD0, 0, &H34, 0}) ' collation Latin1_General CI_AS
-                        Token(&HE3, {4}, BVarChar(PacketSize.ToString()), BVarChar(PacketSize.ToString()))
-                        Token(&HAD, {1, &H74, 0, 0, 4}, BVarChar("SQL Server stand-in"), {11, 0, 0, 0})
+                        Sql.Token(W, &HE3, {1}, BVarChar("SolviRex"), BVarChar("master"))
+                        Sql.Token(W, &HE3, {7, 5, 9, 4, &HD0, 0, &H34, 0}) ' collation Latin1_General CI_AS
+                        Sql.Token(W, &HE3, {4}, BVarChar(PacketSize.ToString()), BVarChar(PacketSize.ToString()))
+                        Sql.Token(W, &HAD, {1, &H74, 0, 0, 4}, BVarChar("SQL Server stand-in"), {11, 0, 0, 0})
                         Sql.Done(W, &HFD, 0, 0, 0)
                     Case 1 ' SQL batch, after ALL_HEADERS
                         Dim start = BitConverter.ToInt32(message, 0)
@@ -124,13 +124,6 @@ Class Session
             id += 1
             If last Then Exit Do
         Loop
-    End Sub
-
-    Private Sub Token(ByVal type As Byte, ParamArray parts As Byte()())
-        Dim body = parts.SelectMany(Function(p) p).ToArray()
-        W.Write(type)
-        W.Write(CUShort(body.Length))
-        W.Write(body)
     End Sub
 
     Friend Shared Function BVarChar(ByVal text As String) As Byte()

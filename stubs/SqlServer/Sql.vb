@@ -142,12 +142,9 @@ Module Sql
             Catch ex As Exception
                 Console.Error.WriteLine(ex.Message & " -- " & batch)
                 w.BaseStream.SetLength(mark)
-                Dim body As New MemoryStream
-                Dim b As New BinaryWriter(body)
-                b.Write(50000) : b.Write(CByte(1)) : b.Write(CByte(16))
-                b.Write(CUShort(ex.Message.Length)) : b.Write(Encoding.Unicode.GetBytes(ex.Message))
-                b.Write(Session.BVarChar("SolviRex")) : b.Write(CByte(0)) : b.Write(1)
-                w.Write(CByte(&HAA)) : w.Write(CUShort(body.Length)) : w.Write(body.ToArray())
+                ' ERROR: number, state, class 16, message, server, procedure, line
+                Token(w, &HAA, BitConverter.GetBytes(50000), {1, 16}, BitConverter.GetBytes(CUShort(ex.Message.Length)),
+                      Encoding.Unicode.GetBytes(ex.Message), Session.BVarChar("SolviRex"), {0}, BitConverter.GetBytes(1))
                 status = 2
             End Try
         End SyncLock
@@ -155,6 +152,14 @@ Module Sql
             w.Write(CByte(&H79)) : w.Write(0)
         End If
         Done(w, CByte(If(procedure Is Nothing, &HFD, &HFE)), status, 0, 0)
+    End Sub
+
+    ''' <summary>A token with a length: its type, the length of its parts, the parts.</summary>
+    Sub Token(ByVal w As BinaryWriter, ByVal type As Byte, ParamArray parts As Byte()())
+        Dim body = parts.SelectMany(Function(p) p).ToArray()
+        w.Write(type)
+        w.Write(CUShort(body.Length))
+        w.Write(body)
     End Sub
 
     Sub Done(ByVal w As BinaryWriter, ByVal token As Byte, ByVal status As Integer, ByVal command As Integer, ByVal count As Long)
@@ -252,7 +257,7 @@ Module Sql
         If browse Then
             Dim tables = schema.Rows.Cast(Of DataRow)().Where(Function(c) Not IsDBNull(c("BaseTableName"))).Select(Function(c) CStr(c("BaseTableName"))).Distinct().ToList()
             Dim names = tables.SelectMany(Function(t) New Byte() {1}.Concat(BitConverter.GetBytes(CUShort(t.Length))).Concat(Encoding.Unicode.GetBytes(t))).ToArray()
-            w.Write(CByte(&HA4)) : w.Write(CUShort(names.Length)) : w.Write(names)
+            Token(w, &HA4, names)
             Dim info As New List(Of Byte)
             For i = 0 To kinds.Length - 1
                 Dim c = schema.Rows(i)
@@ -262,7 +267,7 @@ Module Sql
                 info.AddRange({CByte(i + 1), CByte(table), CByte(If(table = 0, 4, 0) Or If(c("IsKey").Equals(True), 8, 0) Or If(renamed, &H20, 0))})
                 If renamed Then info.AddRange(Session.BVarChar(baseName))
             Next
-            w.Write(CByte(&HA5)) : w.Write(CUShort(info.Count)) : w.Write(info.ToArray())
+            Token(w, &HA5, info.ToArray())
         End If
         For Each row In rows
             w.Write(CByte(&HD1))
