@@ -55,7 +55,7 @@ Class Session
                                             11, 0, 0, 0, 0, 0, 2, 0, 0})
                     Case &H10 ' LOGIN7: every login is accepted
                         Sql.Token(W, &HE3, {1}, BVarChar("SolviRex"), BVarChar("master"))
-                        Sql.Token(W, &HE3, {7, 5, 9, 4, &HD0, 0, &H34, 0}) ' collation Latin1_General CI_AS
+                        Sql.Token(W, &HE3, {7, 5}, Sql.Collation, {0})
                         Sql.Token(W, &HE3, {4}, BVarChar(PacketSize.ToString()), BVarChar(PacketSize.ToString()))
                         Sql.Token(W, &HAD, {1, &H74, 0, 0, 4}, BVarChar("SQL Server stand-in"), {11, 0, 0, 0})
                         Sql.Done(W, &HFD, 0, 0, 0)
@@ -90,11 +90,7 @@ Class Session
             values.Add(r.Value())
             If paramName <> "" Then params(paramName) = values(values.Count - 1)
         Loop
-        If name = "sp_executesql" Then
-            Sql.Run(W, CStr(values(0)), params, name)
-        Else
-            Sql.Run(W, Nothing, params, name)
-        End If
+        Sql.Run(W, If(name = "sp_executesql", CStr(values(0)), Nothing), params, name)
     End Sub
 
     Private Function Receive(ByRef type As Byte) As Byte()
@@ -158,7 +154,7 @@ Class TdsReader
 
     Private Function Take(ByVal count As Long) As Byte()
         Position += CInt(count)
-        Return Data.Skip(Position - CInt(count)).Take(CInt(count)).ToArray()
+        Return New ArraySegment(Of Byte)(Data, Position - CInt(count), CInt(count)).ToArray()
     End Function
 
     ''' <summary>A parameter's TYPE_INFO and value, as a value that SQLite takes.</summary>
@@ -186,10 +182,9 @@ Class TdsReader
                 If type <> &HA5 AndAlso type <> &HAD Then Position += 5 ' collation
                 Dim bytes As Byte() = Nothing
                 If max = &HFFFF Then ' PLP: total length, then chunks up to a zero length
-                    If BitConverter.ToUInt64(Data, Position) = ULong.MaxValue Then
-                        Position += 8
-                    Else
-                        Position += 8
+                    Dim total = BitConverter.ToUInt64(Data, Position)
+                    Position += 8
+                    If total <> ULong.MaxValue Then
                         Dim parts As New List(Of Byte)
                         Dim chunk = BitConverter.ToInt32(Data, Position)
                         Do While chunk > 0

@@ -9,6 +9,8 @@ Imports Microsoft.Data.Sqlite
 Module Sql
     Private Const Ignore As RegexOptions = RegexOptions.IgnoreCase
     Private ReadOnly Literal As New Regex("('(?:[^']|'')*')")
+    ''' <summary>The server's collation, Latin1_General CI_AS: LCID 0x409, flags, sort id.</summary>
+    Friend ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
 
     ''' <summary>The T-SQL forms that SolviRex uses, in SQLite's words; string literals stay as they are.</summary>
     Function Translate(ByVal statement As String) As String
@@ -249,7 +251,7 @@ Module Sql
                 Case Kind.Bit : w.Write(New Byte() {&H68, 1})
                 Case Kind.DateTime : w.Write(New Byte() {&H6F, 8})
                 Case Kind.Float : w.Write(New Byte() {&H6D, 8})
-                Case Kind.Text : w.Write(New Byte() {&HE7, &HFF, &HFF, 9, 4, &HD0, 0, &H34})
+                Case Kind.Text : w.Write(New Byte() {&HE7, &HFF, &HFF}) : w.Write(Collation)
                 Case Kind.Binary : w.Write(New Byte() {&HA5, &HFF, &HFF})
             End Select
             w.Write(Session.BVarChar(CStr(schema.Rows(i)("ColumnName"))))
