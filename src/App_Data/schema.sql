@@ -128,6 +128,9 @@ CREATE TABLE web_user (
     Aktiv bit,
     Verifystring nvarchar(100)
 );
+-- The user that README names for a first login.
+INSERT INTO web_user (Username, Passwort, Usertype, Provisorisch, Firmanr, Lehrernr, Erstellt_am, Mutiert_am, Aktiv, Verifystring)
+VALUES ('admin', 'solvirex', 1, 0, 0, 0, getdate(), getdate(), 1, '');
 
 CREATE TABLE Optionen (
     OptionNr int NOT NULL PRIMARY KEY,
@@ -173,6 +176,8 @@ CREATE TABLE Web_Report (
     sql nvarchar(max),
     sqltype nvarchar(50)
 );
+-- The report that editreport.aspx opens (src/reporting/Schuelerliste.frx).
+INSERT INTO Web_Report (ID, Reportdatei, sql, sqltype) VALUES (18, 'Schuelerliste.frx', '', '');
 
 CREATE TABLE webstatistik (
     Webstatistiknr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
