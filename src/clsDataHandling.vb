@@ -57,13 +57,14 @@ Public Class clsDatahandling
         adp.SelectCommand = cmd
         ' DataSet erstellen und befüllen 
         adp.Fill(DataMng, "Daten")
+        OleDBConn.Close()
         Get_Tabledata = DataMng
     End Function
 
     Public Function Run_Statement(ByVal Statement As String) As Boolean
+        Dim OleDBConn As New System.Data.SqlClient.SqlConnection
         Try
 
-            Dim OleDBConn As New System.Data.SqlClient.SqlConnection
             Dim DataMng As New DataSet
             DataMng.Tables.Clear()
 
@@ -77,6 +78,8 @@ Public Class clsDatahandling
             Run_Statement = True
         Catch ex As Exception
             Run_Statement = False
+        Finally
+            OleDBConn.Close()
         End Try
 
     End Function
@@ -93,20 +96,28 @@ Public Class clsDatahandling
         Dim cmd As New SqlCommand()
         cmd.Connection = OleDBConn
         cmd.CommandType = CommandType.Text
-        '  Hole den letzten key aus der Tabelle
-        cmd.CommandText = "Select key_wert from key_tabelle where beschreibung=@beschreibung"
-        cmd.Parameters.AddWithValue("@beschreibung", If(Tablename, ""))
-        adp.SelectCommand = cmd
-        ' DataSet erstellen und befüllen 
-        adp.Fill(DataMng, "Daten")
+        ' Lesen und Updaten in einer Transaktion: updlock hält gleichzeitige Aufrufe bis zum Commit auf
+        cmd.Transaction = OleDBConn.BeginTransaction()
+        Try
+            '  Hole den letzten key aus der Tabelle
+            cmd.CommandText = "Select key_wert from key_tabelle with (updlock) where beschreibung=@beschreibung"
+            cmd.Parameters.AddWithValue("@beschreibung", If(Tablename, ""))
+            adp.SelectCommand = cmd
+            ' DataSet erstellen und befüllen 
+            adp.Fill(DataMng, "Daten")
 
-        Dim newkey = DataMng.Tables(0).Rows(0)(0)
-        newkey = newkey + 1
-        ' Und nun updaten ->
-        cmd.CommandText = "Update key_tabelle set key_wert = " + newkey.ToString + " where beschreibung=@beschreibung"
-        cmd.ExecuteNonQuery()
+            Dim newkey = DataMng.Tables(0).Rows(0)(0)
+            newkey = newkey + 1
+            ' Und nun updaten ->
+            cmd.CommandText = "Update key_tabelle set key_wert = " + newkey.ToString + " where beschreibung=@beschreibung"
+            cmd.ExecuteNonQuery()
+            cmd.Transaction.Commit()
 
-        Get_NewDBKey = CInt(newkey)
+            Get_NewDBKey = CInt(newkey)
+        Finally
+            ' Schliessen rollt auch eine offene Transaktion zurück
+            OleDBConn.Close()
+        End Try
 
     End Function
 
@@ -405,7 +416,8 @@ Public Class clsDatahandling
 
             stmt = "Insert into FirmaBeruf ( FirmaBerufnr, FirmaNr, Berufnr, AnsprechpartnerNr, ZeitNr, Bemerkung, Aktiv, Erstellt_am, Mutiert_am, Mutierer, Anzahl, klassenr)"
             stmt += " values(" + keyvalue.ToString + ", " + Firmanr.ToString + "," + berufnr.ToString + "," + ansprechpartnernr.ToString + "," + _
-                    zeitnr.ToString + ",'',1,'" + Now + "','" + Now + "'," + userid.ToString + "," + anzahl.ToString + "," + klassenr.ToString + ")"
+                    zeitnr.ToString + ",'',1,@jetzt,@jetzt," + userid.ToString + "," + anzahl.ToString + "," + klassenr.ToString + ")"
+            cmd.Parameters.AddWithValue("@jetzt", Now)
             cmd.CommandText = stmt
             cmd.ExecuteNonQuery()
 
@@ -437,6 +449,7 @@ Public Class clsDatahandling
         adp.SelectCommand = cmd
         ' DataSet erstellen und befüllen 
         adp.Fill(DataMng, "Daten")
+        OleDBConn.Close()
 
         verify_klasse = DataMng.Tables(0).Rows(0)(0)
 
@@ -655,6 +668,7 @@ Public Class clsDatahandling
         adp.SelectCommand = cmd
         ' DataSet erstellen und befüllen 
         adp.Fill(DataMng, "Daten")
+        OleDBConn.Close()
 
         Verify_Schueler = DataMng.Tables(0).Rows(0)(0)
 
@@ -678,9 +692,10 @@ Public Class clsDatahandling
             stmt += "1,"
             stmt += firmanr.ToString + ","
             stmt += lehrernr.ToString + ","
-            stmt += "'" + Now + "',"
-            stmt += "'" + Now + "',"
+            stmt += "@jetzt,"
+            stmt += "@jetzt,"
             stmt += "1,'')"
+            cmd.Parameters.AddWithValue("@jetzt", Now)
             cmd.Parameters.AddWithValue("@username", If(Username, ""))
             cmd.Parameters.AddWithValue("@passwort", If(password, ""))
             cmd.CommandText = stmt
@@ -742,6 +757,7 @@ Public Class clsDatahandling
         adp.SelectCommand = cmd
         ' DataSet erstellen und befüllen 
         adp.Fill(DataMng, "Daten")
+        OleDBConn.Close()
 
         If DataMng.Tables(0).Rows.Count = 0 Then
             User_Activation = False
@@ -826,7 +842,8 @@ Public Class clsDatahandling
             cmd.Connection = OleDBConn
             cmd.CommandType = CommandType.Text
 
-            stmt = "Insert " + Tablename + "(" + Keyfield + ",erstellt_am,mutiert_am, mutierer, aktiv) values(" + newkey.ToString + ",'" + Now + "','" + Now + "',1,1)"
+            stmt = "Insert " + Tablename + "(" + Keyfield + ",erstellt_am,mutiert_am, mutierer, aktiv) values(" + newkey.ToString + ",@jetzt,@jetzt,1,1)"
+            cmd.Parameters.AddWithValue("@jetzt", Now)
             cmd.CommandText = stmt
             cmd.ExecuteNonQuery()
 
@@ -868,6 +885,7 @@ Public Class clsDatahandling
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
+        OleDBConn.Close()
         Get_Reservierte_Plaetze = DataMng.Tables(0)
 
     End Function
@@ -1025,6 +1043,7 @@ Public Class clsDatahandling
         cmd.Parameters.Add("@typ", SqlDbType.Int)
         cmd.Parameters(0).Value = typ
         cmd.ExecuteNonQuery()
+        OleDBConn.Close()
         Zuteilen = ""
     End Function
     Public Function Get_Option(ByVal onr As Integer) As String
@@ -1043,6 +1062,7 @@ Public Class clsDatahandling
             cmd.CommandText = "Select * from optionen where optionnr=" + onr.ToString
             adp.SelectCommand = cmd
             adp.Fill(DataMng, "Daten")
+            OleDBConn.Close()
             Get_Option = DataMng.Tables(0).Rows(0)("Inhalt")
 
         Catch ex As Exception
@@ -1140,7 +1160,7 @@ Public Class clsDatahandling
                 With Dbds.Tables(0).Rows(0)
 
                     .Item(3) = BA1
-                    .Item(8) = GetFileContents(Filename)
+                    .Item(8) = rtf
                     .Item(6) = Now
 
                     'simulate modify
@@ -1152,6 +1172,8 @@ Public Class clsDatahandling
             MsgBox(ex.Message)
             Save_rtf = False
             Exit Function
+        Finally
+            Dbcon.Close()
         End Try
 
         fs = Nothing
@@ -1175,6 +1197,7 @@ Public Class clsDatahandling
             Dbcon.ConnectionString = Connectionstring
             Dbcon.Open()
             Dbcmd.Fill(Dbds, "RichFile")
+            Dbcon.Close()
             If Dbds.Tables(0).Rows.Count = 0 Then
                 Return "Datei kann nicht gelesen werden."
             Else
@@ -1235,7 +1258,7 @@ Public Class clsDatahandling
                 With Dbds.Tables(0).Rows(0)
 
                     .Item(1) = BA1
-                    .Item(2) = GetFileContents(Filename)
+                    .Item(2) = rtf
 
                     'simulate modify
                     Dbcmd.Update(Dbds, "RichFile")
@@ -1246,6 +1269,8 @@ Public Class clsDatahandling
             MsgBox(ex.Message)
             Save_Richtext = False
             Exit Function
+        Finally
+            Dbcon.Close()
         End Try
 
         fs = Nothing
@@ -1271,6 +1296,7 @@ Public Class clsDatahandling
             Dbcon.ConnectionString = Connectionstring
             Dbcon.Open()
             Dbcmd.Fill(Dbds, "RichFile")
+            Dbcon.Close()
             If Dbds.Tables(0).Rows.Count = 0 Then
 
                 Return "Datei kann nicht gelesen werden."
@@ -1279,7 +1305,7 @@ Public Class clsDatahandling
                 row = Dbds.Tables(0).Rows(0)
                 BA1 = row.Item(1)
                 FSize = UBound(BA1)
-                fs = New System.IO.FileStream(filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                fs = New System.IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write)
                 fs.Write(BA1, 0, FSize)
                 fs.Close()
                 fs = Nothing
@@ -1308,6 +1334,7 @@ Public Class clsDatahandling
             adp.SelectCommand = cmd
             ' DataSet erstellen und befüllen 
             adp.Fill(DataMng, "Daten")
+            OleDBConn.Close()
             Get_SQL_Statement = DataMng.Tables(0).Rows(0)("SQL_Statement")
         Catch ex As Exception
             Get_SQL_Statement = ""
@@ -1331,6 +1358,7 @@ Public Class clsDatahandling
             cmd.CommandText = "Select * from SQLAbfragen where sqlnr=" + SQLNr.ToString
             adp.SelectCommand = cmd
             adp.Fill(DataMng, "Daten")
+            OleDBConn.Close()
             Get_SQLAbfrage_Statement = DataMng.Tables(0).Rows(0)("SQLScript")
         Catch ex As Exception
             Get_SQLAbfrage_Statement = ""
@@ -1353,6 +1381,7 @@ Public Class clsDatahandling
             Dbcon.ConnectionString = Connectionstring
             Dbcon.Open()
             Dbcmd.Fill(Dbds, "RptFile")
+            Dbcon.Close()
 
             row = Dbds.Tables(0).Rows(0)
             rptdatei = pfad + "\" + row.Item(1).ToString + ".frx"
@@ -1415,6 +1444,7 @@ Public Class clsDatahandling
         cmd.Parameters(1).Value = Bezeichnung
         cmd.Parameters(2).Value = userid
         cmd.ExecuteNonQuery()
+        OleDBConn.Close()
         Statistikdaten_Speichern = ""
     End Function
     Public Function Get_Webstatistik_Data() As DataTable
@@ -1442,6 +1472,7 @@ Public Class clsDatahandling
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
+        OleDBConn.Close()
 
         Return DataMng.Tables(0)
 
@@ -1462,6 +1493,7 @@ Public Class clsDatahandling
 
         cmd.CommandText = "update webstatistik set aktiv=0 where webstatistiknr=" + WebStatNr.ToString
         cmd.ExecuteNonQuery()
+        OleDBConn.Close()
 
     End Function
 
@@ -1515,6 +1547,7 @@ Public Class clsDatahandling
 
         cmd.CommandText = sql
         cmd.ExecuteNonQuery()
+        OleDBConn.Close()
     End Sub
 
 End Class

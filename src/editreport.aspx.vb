@@ -16,8 +16,8 @@ Public Class editreport
             ReportID = 18
             ds = db.Get_Tabledata("Select * from Web_Report where id=" & ReportID.ToString, False, True)
             ' Only the first row of the first returned table is read, and the designer is prepared
-            ' only when a table came back.
-            If ds.Tables.Count > 0 Then
+            ' only when that row came back.
+            If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 Reportfile = ds.Tables(0).Rows(0).Item("Reportdatei")
                 SQLScript = ds.Tables(0).Rows(0).Item("sql")
                 sqltype = ds.Tables(0).Rows(0).Item("sqltype")

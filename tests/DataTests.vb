@@ -35,6 +35,9 @@ Public Class DataTests
         Assert.Equal(1, Db.Insert_new_record("Richtext", "EintragNr"))
         Dim key = Db.Get_NewDBKey("FirmaBeruf")
         Assert.Equal(key + 1, Db.Get_NewDBKey("FirmaBeruf"))
+        ' Callers at the same time never get the same key.
+        Dim parallel As New clsDatahandling With {.Connectionstring = Db.Connectionstring & ";Max Pool Size=2"}
+        Assert.Equal(20, Enumerable.Range(0, 20).AsParallel().WithDegreeOfParallelism(2).Select(Function(i) parallel.Get_NewDBKey("FirmaBeruf")).Distinct().Count())
         Assert.Equal("2026-12-15 08:05:09", Db.ConvertDate(New Date(2026, 12, 15, 8, 5, 9)))
     End Sub
 
@@ -61,8 +64,14 @@ Public Class DataTests
         Assert.Equal("Holz AG", Db.Get_Firma(10).Rows(0)("NameZ1"))
         Assert.Equal({"Holz AG"}, Column(Db.Get_Firmenliste(), "NameZ1"))
         Dim key = CInt(Scalar("select key_wert from key_tabelle where beschreibung = 'FirmaBeruf'"))
-        Assert.True(Db.Insert_FirmaBeruf(10, 3, partner, 1, 2, 5, 1))
+        ' The offer is dated now, whatever the server's culture writes.
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Dim inserted = Db.Insert_FirmaBeruf(10, 3, partner, 1, 2, 5, 1)
+        Globalization.CultureInfo.CurrentCulture = culture
+        Assert.True(inserted)
         Assert.Equal(key + 1, Scalar("select FirmaBerufNr from FirmaBeruf where FirmaNr = 10"))
+        Assert.InRange(CDate(Scalar("select Erstellt_am from FirmaBeruf where FirmaNr = 10")), Now.AddMinutes(-1), Now.AddMinutes(1))
 
         ' Offers of companies that are not current, or not active, become inactive.
         Db.Firma_aktivieren(10, 1)
@@ -199,10 +208,13 @@ Public Class DataTests
         Assert.Equal("{\rtf1 Liebe Eltern}", Db.GetFileContents(source))
         Assert.Equal("", Db.Save_rtf(nr, source, ""))
         Assert.Equal("{\rtf1 Liebe Eltern}", Db.Get_rtf(nr, source))
+        Assert.Equal("", Db.Save_rtf(nr, source, "{\rtf1 Neuer Brief}"))
+        Assert.Equal("{\rtf1 Neuer Brief}", Db.Get_rtf(nr, source))
 
         Dim richtext = Db.Insert_new_record("Richtext", "EintragNr")
         Assert.Equal("", Db.Save_Richtext(richtext, source, ""))
         Dim copy = source & ".copy"
+        File.WriteAllText(copy, "{\rtf1 Ein viel längerer alter Brief}")
         Assert.Equal(copy, Db.Get_Richtext(richtext, copy))
         Assert.Equal("{\rtf1 Liebe Eltern}", File.ReadAllText(copy))
         File.Delete(source)

@@ -1,7 +1,7 @@
 ' Stand-in for SQL Server, which cannot be had here: a small TDS server on 127.0.0.1 that speaks
 ' the protocol as the SqlClient of Mono speaks it (PRELOGIN without encryption, LOGIN7, SQL
-' batches, RPC) and hands every statement to SQLite (Microsoft.Data.Sqlite), after translating the
-' T-SQL forms that SolviRex uses (Sql.vb).
+' batches, RPC, transactions) and hands every statement to SQLite (Microsoft.Data.Sqlite), after
+' translating the T-SQL forms that SolviRex uses (Sql.vb).
 ' Usage: SqlServer <port> <database file> <schema.sql>; a new database file gets the schema.
 Imports System.IO
 Imports System.Net
@@ -64,6 +64,8 @@ Class Session
                         Sql.Run(W, Encoding.Unicode.GetString(message, start, message.Length - start), Nothing, Nothing)
                     Case 3
                         Rpc(New TdsReader(message))
+                    Case 14 ' transaction manager request, after ALL_HEADERS
+                        Sql.Transaction(W, BitConverter.ToUInt16(message, BitConverter.ToInt32(message, 0)))
                     Case 6 ' attention
                         Sql.Done(W, &HFD, &H20, 0, 0)
                 End Select
@@ -73,6 +75,7 @@ Class Session
         Catch ex As Exception
             Console.Error.WriteLine(ex.ToString())
         Finally
+            Sql.EndTransaction("ROLLBACK")
             Client.Close()
         End Try
     End Sub
@@ -99,6 +102,7 @@ Class Session
         Do
             Stream.ReadExactly(header)
             type = header(0)
+            If (header(1) And 8) <> 0 Then Sql.EndTransaction("ROLLBACK") ' a pooled connection is reset
             Dim body(header(2) * 256 + header(3) - 9) As Byte
             Stream.ReadExactly(body)
             message.Write(body)

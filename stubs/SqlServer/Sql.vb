@@ -4,6 +4,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
+Imports System.Threading
 Imports Microsoft.Data.Sqlite
 
 Module Sql
@@ -31,6 +32,7 @@ Module Sql
             s = Regex.Replace(s, "\bgetdate\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f','now','localtime')", Ignore)
             s = Regex.Replace(s, "\bint\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "INTEGER", Ignore)
             s = Regex.Replace(s, "\(\s*max\s*\)", "", Ignore)
+            s = Regex.Replace(s, "\bwith\s*\(\s*updlock\s*\)", "", Ignore)
             ' + beside a string literal joins strings
             If i > 0 Then s = Regex.Replace(s, "^\s*\+", " ||")
             If i < parts.Length - 1 Then s = Regex.Replace(s, "\+\s*$", "|| ")
@@ -154,6 +156,28 @@ Module Sql
             w.Write(CByte(&H79)) : w.Write(0)
         End If
         Done(w, CByte(If(procedure Is Nothing, &HFD, &HFE)), status, 0, 0)
+    End Sub
+
+    ''' <summary>A transaction manager request (begin 5, commit 7, rollback 8). From begin to end the
+    ''' session holds the gate, so that no other session's statement comes between, as SQL Server's
+    ''' locks keep them apart.</summary>
+    Sub Transaction(ByVal w As BinaryWriter, ByVal request As Integer)
+        If request = 5 Then
+            Monitor.Enter(Program.Gate)
+            Exec("BEGIN")
+            Token(w, &HE3, {8, 8}, BitConverter.GetBytes(1L), {0}) ' ENVCHANGE: the new transaction
+        Else
+            Token(w, &HE3, {CByte(If(request = 7, 9, 10)), 0, 8}, BitConverter.GetBytes(1L)) ' ENVCHANGE: it ended
+            EndTransaction(If(request = 7, "COMMIT", "ROLLBACK"))
+        End If
+        Done(w, &HFD, 0, 0, 0)
+    End Sub
+
+    ''' <summary>Ends the session's transaction, if it has one, and releases the gate.</summary>
+    Sub EndTransaction(ByVal statement As String)
+        If Not Monitor.IsEntered(Program.Gate) Then Return
+        Exec(statement)
+        Monitor.Exit(Program.Gate)
     End Sub
 
     ''' <summary>A token with a length: its type, the length of its parts, the parts.</summary>
