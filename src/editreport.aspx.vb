@@ -38,15 +38,15 @@ Public Class editreport
             newReport.Width = System.Web.UI.WebControls.Unit.Percentage(100)
             newReport.Height = System.Web.UI.WebControls.Unit.Percentage(100)
 
-            Dim relatve_folder = "~/reporting/"
+            Dim relative_folder = "~/reporting/"
 
 
-            Dim tadvc As Data.DataSet = New DataSet
-            tadvc.ReadXml(Server.MapPath(relatve_folder & Convert.ToString("gaga.xml")))
+            Dim reportData As Data.DataSet = New DataSet
+            reportData.ReadXml(Server.MapPath(relative_folder & "gaga.xml"))
 
             'Set the next line to read in the data that correspond to the report
-            newReport.Report.RegisterData(tadvc, "Daten")
-            newReport.Report.Load(Server.MapPath(relatve_folder & Convert.ToString(Reportfile)))
+            newReport.Report.RegisterData(reportData, "Daten")
+            newReport.Report.Load(Server.MapPath(relative_folder & Reportfile))
             newReport.DesignReport = True
             newReport.DesignScriptCode = False
             newReport.Debug = True
