@@ -14,10 +14,10 @@ Public Class _Default
         Dim db As New clsDatahandling
         ' A positive result counts as a known user and is used as the key for the user type
         ' lookup.
-        Dim s As Integer = db.Check_User(txtUserID.Text, txtPasswort.Text)
-        If s > 0 Then
+        Dim eintragnr As Integer = db.Check_User(txtUserID.Text, txtPasswort.Text)
+        If eintragnr > 0 Then
             ' Only UserType 1 may use this application; any other type gets a message instead.
-            dt = db.Get_UserUsertype(s)
+            dt = db.Get_UserUsertype(eintragnr)
             'Userart Arbeitskraft hat Zugriff auf diese App
             If dt.Rows(0).Item("UserType") <> 1 Then
                 lblMessage.Text = "Sie sind nicht berechtigt, diese Anwendung zu verwenden."

@@ -150,7 +150,7 @@ Public Class clsDatahandling
         cmd.Dispose()
         OleDBConn.Close()
         DataMng.Dispose()
-        Get_LastKey = CInt(newkey)
+        Get_LastKey = newkey
     End Function
 
     Public Function Get_Menu(ByVal Menutype As Integer) As DataTable
@@ -547,7 +547,7 @@ Public Class clsDatahandling
 
     End Function
 
-    Public Function Get_Last_Schulerberuf_Priority_By_Schuler(ByVal Schulernrnr As Integer) As Integer
+    Public Function Get_Last_Schulerberuf_Priority_By_Schuler(ByVal Schuelernr As Integer) As Integer
         Try
             Dim OleDBConn As New System.Data.SqlClient.SqlConnection
             Dim DataMng As New DataSet
@@ -562,7 +562,7 @@ Public Class clsDatahandling
             cmd.Connection = OleDBConn
             cmd.CommandType = CommandType.Text
 
-            stmt = "SELECT top 1 prioritaet from schuelerberuf where aktiv=1 and schuelernr=" + Schulernrnr.ToString + " order by prioritaet desc"
+            stmt = "SELECT top 1 prioritaet from schuelerberuf where aktiv=1 and schuelernr=" + Schuelernr.ToString + " order by prioritaet desc"
 
             adp.SelectCommand.CommandText = stmt
             adp.Fill(DataMng, "Daten")
@@ -824,9 +824,7 @@ Public Class clsDatahandling
     End Function
 
     Public Function ConvertDate(ByVal indate As Date) As String
-        Dim fdate As String
-        fdate = Format(indate, "yyyy-MM-dd HH:mm:ss")
-        ConvertDate = fdate
+        ConvertDate = Format(indate, "yyyy-MM-dd HH:mm:ss")
     End Function
 
     Public Function Insert_new_record(ByVal Tablename As String, ByVal Keyfield As String) As Integer
@@ -867,7 +865,6 @@ Public Class clsDatahandling
 
 
         Dim DataMng As New DataSet
-        Dim retDataTable As New DataTable
         Dim OleDBConn As New System.Data.SqlClient.SqlConnection
 
         OleDBConn.ConnectionString = Connectionstring
@@ -1374,7 +1371,6 @@ Public Class clsDatahandling
         Dim DbcmdBuilder As New SqlClient.SqlCommandBuilder(Dbcmd)
         Dim Dbds As New DataSet
         Dim row As DataRow
-        Dim BA1() As Byte, FSize As Long
         Dim rptdatei As String = ""
         '   Zuerst Pfad und Filename für frx erstellen
         Try
@@ -1449,7 +1445,6 @@ Public Class clsDatahandling
     End Function
     Public Function Get_Webstatistik_Data() As DataTable
         Dim DataMng As New DataSet
-        Dim retDataTable As New DataTable
         Dim mastStmt As String
 
         mastStmt = "Select Webstatistiknr,beschreibung from webstatistik where aktiv=1 order by erstellt_am desc"
