@@ -1,4 +1,4 @@
-<%@ Page Language="VB" MasterPageFile="~/Site.Master" AutoEventWireup="false" CodeBehind="_Default.aspx.vb" Inherits="SolviRex._Default" %>
+<%@ Page Language="VB" MasterPageFile="~/Site.Master" AutoEventWireup="false" CodeBehind="Default.aspx.vb" Inherits="SolviRex._Default" %>
 <asp:Content ContentPlaceHolderID="MainContent" runat="server">
     <p><telerik:RadLabel ID="lblMessage" runat="server" /></p>
     <p>Benutzer: <telerik:RadTextBox ID="txtUserID" runat="server" /></p>
